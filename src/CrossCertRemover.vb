@@ -233,8 +233,8 @@ Module CrossCertRemover
         Dim currCert As New basicCert
 
         If _debug Then
-            ' The count includes the optional Common Policy entry. For example, it prints 13
-            ' without /KEEPCP and 12 with it.
+            ' The count includes the optional Common Policy entry. For example, it prints 14
+            ' without /KEEPCP and 13 with it.
             System.Console.WriteLine("DEBUG: The following " & certs.Count.ToString & " certificates will be removed:")
             For Each currCert In certs
                 currCert.Display()
@@ -745,7 +745,7 @@ Module CrossCertRemover
             Dim cert As New X509Certificate2
 
             'adding base64 certificate to cert variable
-            cert.Import(Convert.FromBase64String(pemString))
+            cert = New X509Certificate2(Convert.FromBase64String(pemString))
 
             ' Without forceAdd the store is scanned by thumbprint, and an existing copy is
             ' reported as ALREADY EXISTS instead of being added. Both thumbprints come from

@@ -91,16 +91,16 @@ Public Class basicCert
 
 
     Sub LoadFile(ByVal filename As String, Optional ByVal recordThumbprint As Boolean = False)
-        ' Loading again into the same mCert overwrites the issuer, subject, serial and thumbprint
+        ' Loading again replaces mCert and overwrites the issuer, subject, serial and thumbprint
         ' fields.
-        mCert.Import(filename)
+        mCert = New X509Certificate2(filename)
         dumpCertContents(recordThumbprint)
     End Sub
 
     Sub LoadFromPEM(ByVal PEMstring As String, Optional ByVal recordThumbprint As Boolean = False)
         ' Pass only the base64 body. BEGIN/END lines are not base64, and FromBase64String throws
         ' on them.
-        mCert.Import(System.Convert.FromBase64String(PEMstring))
+        mCert = New X509Certificate2(System.Convert.FromBase64String(PEMstring))
         dumpCertContents(recordThumbprint)
     End Sub
 
