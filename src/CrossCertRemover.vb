@@ -309,14 +309,16 @@ Module CrossCertRemover
                 Try
 
                     storeWorker = New X509Store(sStore, location)
-                    ' MaxAllowed opens the store with the highest access the process has. Without
-                    ' administrative rights the LocalMachine stores still open and can be searched
-                    ' and listed, but Remove on them then throws CryptographicException.
-                    storeWorker.Open(OpenFlags.MaxAllowed)
+                    ' ReadWrite Or MaxAllowed opens the store with the highest access the process
+                    ' has; Mono opens it read-only without ReadWrite. Without administrative rights
+                    ' the LocalMachine stores still open and can be searched and listed, but Remove
+                    ' on them then fails.
+                    storeWorker.Open(OpenFlags.ReadWrite Or OpenFlags.MaxAllowed)
+                    ' findCerts takes a copy, so the removals below do not change the list walked.
                     ' If opening fails, findCerts stays the empty collection created above. The
                     ' match loop below is then skipped for this store, and the store is reported
                     ' as "certificates not found".
-                    findCerts = storeWorker.Certificates
+                    findCerts.AddRange(storeWorker.Certificates)
 
                     Console.Write("Searching the " & storeWorker.Location.ToString & " " & storeWorker.Name & " certificate store...")
 
@@ -738,7 +740,7 @@ Module CrossCertRemover
                 Console.Write(" * Adding " & certLabel & " to the " & _
                                                 tLoc.ToString & " " & storeObj.Name & " store...")
 
-            storeObj.Open(OpenFlags.MaxAllowed)
+            storeObj.Open(OpenFlags.ReadWrite Or OpenFlags.MaxAllowed)
 
             ' Convert.FromBase64String rejects the "-----BEGIN" header lines, so pemString must be
             ' bare base64. A bad string ends in the FAILED branch with a FormatException.
@@ -818,7 +820,7 @@ Module CrossCertRemover
             System.Console.Write(" * Adding " & certificate.Subject.Split(","c)(0) & " to the " & _
                                             tLoc.ToString & " " & storeObj.Name & " store...")
 
-            storeObj.Open(OpenFlags.MaxAllowed)
+            storeObj.Open(OpenFlags.ReadWrite Or OpenFlags.MaxAllowed)
 
             If forceAdd = False Then
                 Dim alreadyExists As Boolean
