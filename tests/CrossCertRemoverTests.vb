@@ -7,7 +7,7 @@ Public Class CrossCertRemoverTests
     ' Certificates embedded in the program, by thumbprint.
     Const CommonPolicy1 = "CB44A097857C45FA187ED952086CB9841F2D51B5"  ' listed by thumbprint
     Const CommonPolicy2 = "1AB042CE8F2C36B190EE8B880F56A6E55B48A503"  ' found by issuer and subject
-    Const DodCA21 = "398D5B869A121EBD8BC13403426118378A7CCB6C"        ' listed with a serial
+    Const DodCA21 = "398D5B869A121EBD8BC13403426118378A7CCB6C"        ' listed by thumbprint and serial
     Const DodCA22 = "E01157EB1BEF905800C2A8AC2ABFDE0F53D98468"
     Const DodRoot2 = "8C941B34EA1EA6ED9AE2BC54CF687252B4C9B561"
     Const IrcaDodRoot2 = "B1105CD10FC370F56B89DD1D49F6D830DF35F2DE"
@@ -29,7 +29,7 @@ Public Class CrossCertRemoverTests
     End Function
 
     Private Shared Sub AssertFound(output As String, store As String, thumbprint As String)
-        Assert.Matches("Searching the " & store & " certificate store\.\.\.\r?\n(.*\r?\n)*?\* FOUND Certificate: .*\r?\n.*\r?\n\s+Thumbprint: " & thumbprint, output)
+        Assert.Matches("Searching the " & store & " certificate store\.\.\.\r?\n\* FOUND Certificate: .*\r?\n.*\r?\n\s+Thumbprint: " & thumbprint, output)
     End Sub
 
     Private Shared Sub AssertStore(box As Sandbox, store As String, ParamArray expected As String())
