@@ -419,9 +419,9 @@ Module CrossCertRemover
                                 ' Disallowed stores are tried whichever location the match came
                                 ' from, and a failure in one skips neither the other nor the
                                 ' removal.
-                                If _untrusteMSRoot Or _
+                                If (_untrusteMSRoot Or _
                                     ("CN=Common Policy, OU=FBCA, O=U.S. Government, C=us" = currX509Cert.Issuer And _
-                                    "CN=Common Policy, OU=FBCA, O=U.S. Government, C=us" = currX509Cert.Subject) AndAlso Not _
+                                    "CN=Common Policy, OU=FBCA, O=U.S. Government, C=us" = currX509Cert.Subject)) AndAlso Not _
                                     (currX509Cert.SerialNumber = "293647AAE38AAC864A2356F2CAB761AF" Or currX509Cert.SerialNumber = "610A087B000100000026") Then
                                     ' We don't allow jam rejection of any of the common policy certs who chain in CAC certs.
                                     System.Console.WriteLine("Disallowing Certificate:")
