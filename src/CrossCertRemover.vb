@@ -727,9 +727,9 @@ Module CrossCertRemover
         Dim tCert As New basicCert
         tCert.LoadFromPEM(pemString, False)
 
-        Try
+        Dim storeObj As New X509Store(tStore, tLoc)
 
-            Dim storeObj As New X509Store(tStore, tLoc)
+        Try
 
             ' An empty label falls back to the certificate's ShortSubject. A caller that wants a
             ' fixed name in the output passes certLabel.
@@ -783,12 +783,14 @@ Module CrossCertRemover
 
         Catch ex As System.Security.Cryptography.CryptographicException
             ' Any CryptographicException is reported as ACCESS DENIED, whatever its cause. The
-            ' exception is still passed on to the caller.
+            ' store is closed and the exception is still passed on to the caller.
             Console.WriteLine("ACCESS DENIED")
             Console.WriteLine("NOTE: This utility needs to be run with administrative privileges to perform this action.")
+            storeObj.Close()
             Throw ex
         Catch ex As Exception
             Console.WriteLine("FAILED!  ERROR: " & ex.Message)
+            storeObj.Close()
             Throw ex
         End Try
 
@@ -809,8 +811,8 @@ Module CrossCertRemover
                                ByVal tLoc As StoreLocation, Optional ByVal forceAdd As Boolean = False)
 
         ' Adds a certificate object taken from a store to another store, always checking first by
-        ' thumbprint unless forceAdd is True. Errors are printed, then rethrown so the caller can
-        ' count them.
+        ' thumbprint unless forceAdd is True. Errors are printed and the store closed, then the error is
+        ' rethrown so the caller can count it.
         Dim storeObj As New X509Store(tStore, tLoc)
 
         Try
@@ -851,13 +853,15 @@ Module CrossCertRemover
             certificate = Nothing
 
         Catch ex As System.Security.Cryptography.CryptographicException
-            ' As in addB64toStore, every CryptographicException is shown as ACCESS DENIED and then
-            ' rethrown.
+            ' As in addB64toStore, every CryptographicException is shown as ACCESS DENIED, the store
+            ' closed, and the exception rethrown.
             Console.WriteLine("ACCESS DENIED")
             Console.WriteLine("NOTE: This utility needs to be run with administrative privileges to perform this action.")
+            storeObj.Close()
             Throw ex
         Catch ex As Exception
             Console.WriteLine("FAILED!  ERROR: " & ex.Message)
+            storeObj.Close()
             Throw ex
         End Try
 
