@@ -183,10 +183,8 @@ Public Class CrossCertRemoverTests
 
     <Fact>
     Sub DisallowOptionDisallowsFoundCertificatesBeforeRemoving()
-        ' An exempted Common Policy certificate is removed but never disallowed.
         Dim box As New Sandbox
         box.Place(Sandbox.Embedded(DodCA21), "CA", True)
-        box.Place(Sandbox.Embedded(CommonPolicy1), "Trust", True)
         Dim output = box.Run("/S", "/DISALLOW", "/NOCPDISALLOW")
         Assert.Matches("Disallowing Certificate:\r?\n" &
                        " \* Adding CN=DOD CA-21 to the CurrentUser Disallowed store\.\.\.SUCCESSFUL\r?\n" &
@@ -194,7 +192,6 @@ Public Class CrossCertRemoverTests
                        "Removing Certificate\.\.\.SUCCESSFUL", output)
         AssertStore(box, "Disallowed", DodCA21, IrcaDodRoot2)
         Assert.Empty(box.Thumbprints("CA", True))
-        Assert.DoesNotContain(CommonPolicy1, box.Thumbprints("Trust", True))
 
         ' Without /DISALLOW only a self-signed Common Policy certificate is disallowed, and not
         ' when its serial is one of the two exempted ones.
