@@ -811,8 +811,8 @@ Module CrossCertRemover
                                ByVal tLoc As StoreLocation, Optional ByVal forceAdd As Boolean = False)
 
         ' Adds a certificate object taken from a store to another store, always checking first by
-        ' thumbprint unless forceAdd is True. Errors are printed and the store closed, then the error is
-        ' rethrown so the caller can count it.
+        ' thumbprint unless forceAdd is True. Errors are printed and the store closed, then the
+        ' error is rethrown so the caller can count it.
         Dim storeObj As New X509Store(tStore, tLoc)
 
         Try
