@@ -9,15 +9,15 @@ Module CrossCertRemover
         Dim silent As Boolean = False
         Dim keepCP As Boolean = False
 
-        '_addDoDRoot2: set to true if the ability to add the DoD root 2 CA cert was disabled
-        Dim _addDoDRoot2 As Boolean = False
+        '_noDoDRoot2: set to true if the ability to add the DoD root 2 CA cert was disabled
+        Dim _noDoDRoot2 As Boolean = False
 
         Dim _listCerts As Boolean = False
         Dim _debug As Boolean = False
 
         Dim _untrusteMSRoot As Boolean = False
 
-        Dim _removeCPRoot As Boolean = False
+        Dim _noCPDisallow As Boolean = False
         Dim _forceAdd As Boolean = False
 
         If args.Length > 0 Then
@@ -46,19 +46,16 @@ Module CrossCertRemover
                     Case "/L"
                         _listCerts = True
 
-                    ' /NODODROOT sets _addDoDRoot2 to True, and True means the DoD Root CA 2 add
-                    ' is skipped, not performed.
                     Case "/NODODROOT"
-                        _addDoDRoot2 = True
+                        _noDoDRoot2 = True
 
                     Case "/DISALLOW"
                         _untrusteMSRoot = True
 
-                    ' /NOCPDISALLOW sets _removeCPRoot to True. When True, the two Common Policy
-                    ' certificates are not added to Disallowed; it does not affect their removal
-                    ' from the searched stores.
+                    ' /NOCPDISALLOW only keeps the two Common Policy certificates out of
+                    ' Disallowed; it does not affect their removal from the searched stores.
                     Case "/NOCPDISALLOW"
-                        _removeCPRoot = True
+                        _noCPDisallow = True
 
                     Case "/FORCE"
                         _forceAdd = True
@@ -504,7 +501,7 @@ Module CrossCertRemover
 
             ' The same embedded root goes to CurrentUser and then LocalMachine. Each add has its
             ' own Try, so a refused LocalMachine add does not undo or skip the CurrentUser one.
-            If Not _addDoDRoot2 Then
+            If Not _noDoDRoot2 Then
                 'Adding DoDRoot2 CA to trust stores.
                 System.Console.WriteLine()
                 System.Console.WriteLine("Adding DoD Root to Certitificate Stores...")
@@ -532,7 +529,7 @@ Module CrossCertRemover
 
             ' The first and second Common Policy certificates are each added to Disallowed in both
             ' locations. The labels are only used for the progress lines.
-            If Not _removeCPRoot Then
+            If Not _noCPDisallow Then
                 System.Console.WriteLine()
                 System.Console.WriteLine("Untrusting the Common Policy Root Certitificates...")
                 System.Console.WriteLine()
