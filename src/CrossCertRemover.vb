@@ -215,7 +215,6 @@ Module CrossCertRemover
         tCert.Thumbprint = "DC92F91BAB283472023B32178504E19BF7D9A94C"
         certs.Add(tCert)
 
-        tCert = New basicCert
         ' With /KEEPCP the self-signed Common Policy entry is left out, so that root stays in the
         ' stores. Disallowing it is controlled separately by /NOCPDISALLOW.
         If Not keepCP Then
@@ -741,10 +740,8 @@ Module CrossCertRemover
 
             ' Convert.FromBase64String rejects the "-----BEGIN" header lines, so pemString must be
             ' bare base64. A bad string ends in the FAILED branch with a FormatException.
-            Dim cert As New X509Certificate2
-
             'adding base64 certificate to cert variable
-            cert = New X509Certificate2(Convert.FromBase64String(pemString))
+            Dim cert As New X509Certificate2(Convert.FromBase64String(pemString))
 
             ' Without forceAdd the store is scanned by thumbprint, and an existing copy is
             ' reported as ALREADY EXISTS instead of being added. Both thumbprints come from

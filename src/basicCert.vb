@@ -61,8 +61,8 @@ Public Class basicCert
         Console.WriteLine("Version: " & mCert.Version.ToString())
         Console.WriteLine("Valid Date: " & mCert.NotBefore.ToString())
         Console.WriteLine("Expiry Date: " & mCert.NotAfter.ToString())
-        Console.WriteLine("Thumbprint: " & mCert.Thumbprint.ToString())
-        Console.WriteLine("Serial Number: " & mCert.SerialNumber.ToString())
+        Console.WriteLine("Thumbprint: " & mCert.Thumbprint)
+        Console.WriteLine("Serial Number: " & mCert.SerialNumber)
         Dim enumerator As X509ExtensionEnumerator = mCert.Extensions.GetEnumerator()
         Dim extension As X509Extension
         While enumerator.MoveNext()
